@@ -90,7 +90,7 @@ Partial Public Class main
 
     Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
 
-        If GetRemoteControl.ServerState = ServerState.Idle Then
+        If GetRemoteControl.ServerState = ServerState.Free Then
             ' The combined fetch and build runs on a separate thread so the form keeps repainting
             ' and polling while the server works.
             Dim t As New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf StartBuildingProcess))
