@@ -25,7 +25,8 @@ Public Class Main
     Private WithEvents _remoteControl As RemoteControl
 
     Private Sub _remoteControl_Action(ByVal sender As Object, ByVal e As RemoteControlActionEventArgs) Handles _remoteControl.Action
-        Me.log.Text = Now & vbTab & e.Description & vbNewLine & Me.log.Text
+        ' The event arrives on a remoting thread: the window's own thread updates the log.
+        Me.BeginInvoke(New MethodInvoker(Sub() Me.log.Text = Now & vbTab & e.Description & vbNewLine & Me.log.Text))
     End Sub
 
     <STAThread()> _

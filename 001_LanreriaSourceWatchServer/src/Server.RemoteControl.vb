@@ -116,6 +116,11 @@ Public Class RemoteControl
     Public Function LatestSuccesfullBuild() As Date Implements Lanreria.SourceWatch.Shared.IRemoteControl.LatestSuccesfullBuild
         Return _latestSuccesfullBuild
     End Function
+
+    ' The published object lives as long as the server: no lease expires it.
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
 End Class
 
 Public Class RemoteControlActionEventArgs
