@@ -19,7 +19,6 @@ Module TestServer
     Public ReadOnly Property Window() As Server.Main
         Get
             If _window Is Nothing Then
-                Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
                 Dim started As New ManualResetEvent(False)
                 Dim thread As New Thread(Sub()
                                              Dim main As New Server.Main
