@@ -72,6 +72,7 @@ Public Class SourceWatchTests
     <Fact()> Public Sub GetLatestVersionAndBuildNumbersLabelsAndRecordsTheBuild()
         TestServer.ResetDatabase()
         Dim number As Long = Server.LatestBuildEngine.GetNewBuild().Number + 1
+        Dim before As Date = TestServer.RemoteControl().LatestSuccesfullBuild()
 
         Dim info As BuildInfo = TestServer.RemoteControl().GetLatestVersionAndBuild()
 
@@ -85,6 +86,7 @@ Public Class SourceWatchTests
             Assert.Contains(vbTab & "Labeled" & vbTab & spec & vbTab & "Build " & number & vbTab, TestServer.History())
         Next
         Assert.True(File.Exists("BuildInfo" & number & ".xml"))
+        Assert.True(TestServer.RemoteControl().LatestSuccesfullBuild() > before)
     End Sub
 
     <Fact()> Public Sub CheckedOutAssemblyInfoIsLabelledAndFetchedNotRewritten()
@@ -110,7 +112,28 @@ Public Class SourceWatchTests
             Thread.Sleep(20)
         End While
         Assert.Throws(Of ServerBusyException)(Function() TestServer.RemoteControl().GetLatestVersionNeeded())
+        Assert.ThrowsAny(Of Exception)(Function() TestServer.RemoteControl().GetLatestVersionAndBuild())
+        Assert.Equal(ServerState.BusyWithBuild, TestServer.RemoteControl().ServerState)
         build.Join()
+        Assert.Equal(ServerState.Free, TestServer.RemoteControl().ServerState)
+    End Sub
+
+    <Fact()> Public Sub FailedRequestsFreeTheServer()
+        TestServer.ResetDatabase()
+        File.Delete("testrun/db/srcsafe.ini")
+        Assert.ThrowsAny(Of Exception)(Function() TestServer.RemoteControl().GetLatestVersion())
+        Assert.Equal(ServerState.Free, TestServer.RemoteControl().ServerState)
+        Assert.ThrowsAny(Of Exception)(Function() TestServer.RemoteControl().GetLatestVersionNeeded())
+        Assert.Equal(ServerState.Free, TestServer.RemoteControl().ServerState)
+
+        ' With no PATH, the build command is not found and the build cannot start.
+        Dim path As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", "")
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() TestServer.RemoteControl().Build())
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+        End Try
         Assert.Equal(ServerState.Free, TestServer.RemoteControl().ServerState)
     End Sub
 

@@ -56,6 +56,8 @@ Public Class RemoteControl
             Return result
         Catch ex As Exception
             RaiseEvent Action(Me, New RemoteControlActionEventArgs("Unexpected error whil getting latest version: " & ex.ToString))
+            ' A refused call leaves the state to the operation that holds it.
+            If Not TypeOf ex Is ServerBusyException Then SetServerState(ServerState.Free)
             Throw New ApplicationException("Unexpected error while getting latest version.", ex)
         End Try
     End Function
@@ -65,45 +67,55 @@ Public Class RemoteControl
             SetServerState(ServerState.BusyWithFullBuild)
             RaiseEvent Action(Me, New RemoteControlActionEventArgs("GetLatestVersionAndBuild requested..."))
             Dim result As BuildInfo = Server.GetLatestVersionAndBuild
+            If result.BuildResult.BuildSucceeded Then
+                _latestSuccesfullBuild = Now
+            End If
             RaiseEvent Action(Me, New RemoteControlActionEventArgs("GetLatestVersionAndBuild finished!"))
 
             Dim buildInfoPath As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly.Location)
             Dim xmlSerializer As New Xml.Serialization.XmlSerializer(GetType(BuildInfo))
-            Dim xmlWriter As New StreamWriter(buildInfoPath & "\BuildInfo" & Server.LatestBuild.Number.ToString & ".xml")
-            xmlSerializer.Serialize(xmlWriter, result)
-            xmlWriter.Close()
+            Using xmlWriter As New StreamWriter(buildInfoPath & "\BuildInfo" & Server.LatestBuild.Number.ToString & ".xml")
+                xmlSerializer.Serialize(xmlWriter, result)
+            End Using
 
             SetServerState(ServerState.Free)
 
             Return result
         Catch ex As Exception
             RaiseEvent Action(Me, New RemoteControlActionEventArgs("Unexpected error whil getting latest version and building: " & ex.ToString))
-            SetServerState(ServerState.Free)
+            ' A refused call leaves the state to the operation that holds it.
+            If Not TypeOf ex Is ServerBusyException Then SetServerState(ServerState.Free)
             Throw New ApplicationException("Unexpected error while getting latest version.", ex)
         End Try
     End Function
 
     Public Function GetLatestVersionNeeded() As Boolean Implements IRemoteControl.GetLatestVersionNeeded
         SetServerState(ServerState.BusyWithGetLatestVersionNeeded)
-        RaiseEvent Action(Me, New RemoteControlActionEventArgs("GetLatestVersionNeeded requested..."))
-        Dim result As Boolean = Server.GetLatestVersionNeeded
-        RaiseEvent Action(Me, New RemoteControlActionEventArgs("GetLatestVersionNeeded finished!"))
-        SetServerState(ServerState.Free)
-        Return result
+        Try
+            RaiseEvent Action(Me, New RemoteControlActionEventArgs("GetLatestVersionNeeded requested..."))
+            Dim result As Boolean = Server.GetLatestVersionNeeded
+            RaiseEvent Action(Me, New RemoteControlActionEventArgs("GetLatestVersionNeeded finished!"))
+            Return result
+        Finally
+            SetServerState(ServerState.Free)
+        End Try
     End Function
 
     Public Function Build() As [Shared].BuildResult Implements IRemoteControl.Build
-        SetServerState(ServerState.BusyWithFullBuild)
-        RaiseEvent Action(Me, New RemoteControlActionEventArgs("Build requested..."))
-        Dim result As BuildResult = Server.Build
-        If result.BuildSucceeded Then
-            _latestSuccesfullBuild = Now
-            RaiseEvent Action(Me, New RemoteControlActionEventArgs("Build finished, BuildSucceeded = True!"))
-        Else
-            RaiseEvent Action(Me, New RemoteControlActionEventArgs("Build finishedBuild, Succeeded = False!"))
-        End If
-        SetServerState(ServerState.Free)
-        Return result
+        SetServerState(ServerState.BusyWithBuild)
+        Try
+            RaiseEvent Action(Me, New RemoteControlActionEventArgs("Build requested..."))
+            Dim result As BuildResult = Server.Build
+            If result.BuildSucceeded Then
+                _latestSuccesfullBuild = Now
+                RaiseEvent Action(Me, New RemoteControlActionEventArgs("Build finished, BuildSucceeded = True!"))
+            Else
+                RaiseEvent Action(Me, New RemoteControlActionEventArgs("Build finishedBuild, Succeeded = False!"))
+            End If
+            Return result
+        Finally
+            SetServerState(ServerState.Free)
+        End Try
     End Function
 
     Private Sub _server_Working(ByVal sender As Object, ByVal e As ServerWorkingEventArgs) Handles _server.Working
