@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Threading.Tasks
 Imports System.Windows.Forms
 Imports Lanreria.SourceWatch.Shared
 Imports Xunit
@@ -67,6 +68,11 @@ Public Class SourceWatchTests
         Assert.True(succeeded.BuildSucceeded)
         Assert.Equal("built", succeeded.Output.Trim())
         Assert.True(TestServer.RemoteControl().LatestSuccesfullBuild() > before)
+
+        File.WriteAllText("testrun/work/build.sh", "head -c 100000 /dev/zero | tr '\0' x")
+        Dim large As Task(Of BuildResult) = Task.Run(Function() TestServer.RemoteControl().Build())
+        Assert.True(large.Wait(30000), "A build that writes more than a pipe holds did not finish.")
+        Assert.Equal(100000, large.Result.Output.Length)
     End Sub
 
     <Fact()> Public Sub GetLatestVersionAndBuildNumbersLabelsAndRecordsTheBuild()

@@ -59,9 +59,10 @@ Public Class LatestBuildEngine
 
         Dim location As String = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location)
 
-        Dim sr As New StreamReader(location & "\LatestBuild.xml")
-        Dim build As LatestBuild = CType(serializer.Deserialize(sr), LatestBuild)
-        sr.Close()
+        Dim build As LatestBuild
+        Using sr As New StreamReader(location & "\LatestBuild.xml")
+            build = CType(serializer.Deserialize(sr), LatestBuild)
+        End Using
 
         Return build
     End Function
@@ -76,10 +77,10 @@ Public Class LatestBuildEngine
         Dim build As LatestBuild
 
         Try
-            Dim sr As New StreamReader(location & "\LatestBuild.xml")
-            build = CType(serializer.Deserialize(sr), LatestBuild)
-            build.Number += 1
-            sr.Close()
+            Using sr As New StreamReader(location & "\LatestBuild.xml")
+                build = CType(serializer.Deserialize(sr), LatestBuild)
+                build.Number += 1
+            End Using
         Catch ex As Exception
             build = New LatestBuild
             build.Number = 1

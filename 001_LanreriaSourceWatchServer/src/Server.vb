@@ -48,12 +48,19 @@ Public Class Server
             Throw New ApplicationException("Error while building.", e)
         End Try
 
-        process.WaitForExit()
-        If process.ExitCode = 0 Then
-            Return New BuildResult(True, process.StandardOutput.ReadToEnd())
-        Else
-            Return New BuildResult(False, process.StandardOutput.ReadToEnd())
-        End If
+        Try
+            ' The output is read before the wait: a build that writes more than the pipe holds
+            ' would otherwise block, and the wait with it.
+            Dim output As String = process.StandardOutput.ReadToEnd()
+            process.WaitForExit()
+            If process.ExitCode = 0 Then
+                Return New BuildResult(True, output)
+            Else
+                Return New BuildResult(False, output)
+            End If
+        Finally
+            process.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -205,7 +212,7 @@ Public Class Server
                 End If
             Catch e As COMException
                 RaiseEvent Working(Me, New ServerWorkingEventArgs("Found new item: " & item.Name))
-                System.Diagnostics.Debugger.Break()
+                If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
                 Dim change As New SourceSafeItemChange(item.Name, path, SourceSafeItemChange.SourceSafeItemChangeReason.Added, "")
                 changes.Add(change)
             Catch e As Exception
@@ -272,7 +279,7 @@ Public Class Server
                     Dim n As Integer
 
                     If content.IndexOf("<Assembly: AssemblyVersion") > 0 Then
-                        s = content.IndexOf(vbCrLf, content.IndexOf("<Assembly: AssemblyVersion"))
+                        s = content.IndexOf(vbLf, content.IndexOf("<Assembly: AssemblyVersion"))
 
                         ' The walk goes backwards from the line break, so the first dot found
                         ' is the last one in the version string.

@@ -78,6 +78,9 @@ Partial Public Class main
             ' Start fails here, for example when nant.exe cannot be found.
             Throw New ApplicationException("Error while building.", ex)
         End Try
+        ' Both streams are drained while nant runs, so that a full pipe cannot block it.
+        builder.BeginErrorReadLine()
+        builder.StandardOutput.ReadToEnd()
         ' This blocks the UI thread until nant exits.
         builder.WaitForExit()
         If builder.ExitCode <> 0 Then
@@ -85,6 +88,7 @@ Partial Public Class main
         Else
             MsgBox("OK")
         End If
+        builder.Close()
 
     End Sub
 
