@@ -37,7 +37,7 @@ Partial Public Class main
 
     End Sub
 
-    Private Sub stateTime_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles stateTimer.Tick
+    Private Sub stateTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles stateTimer.Tick
 
         statusServer.Text = "Server state: " & GetRemoteControl.ServerState.ToString()
         Dim t As Date = GetRemoteControl.LatestSuccesfullBuild()

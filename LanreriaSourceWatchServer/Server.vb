@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Lanreria.SourceWatch.Shared
 Imports SourceSafeTypeLib
-Imports Microsoft.VisualBasic.CompilerServices
 
 ''' <summary>
 ''' All settings come from appSettings. Each public method opens its own SourceSafe database
@@ -276,7 +275,6 @@ Public Class Server
                     Dim i As Integer
                     Dim s As Integer
                     Dim e As Integer
-                    Dim n As Integer
 
                     If content.IndexOf("<Assembly: AssemblyVersion") > 0 Then
                         s = content.IndexOf(vbLf, content.IndexOf("<Assembly: AssemblyVersion"))
